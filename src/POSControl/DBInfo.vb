@@ -49,7 +49,7 @@ Namespace POSControl
                         End If
 
                     ElseIf rdrTable("Type").IndexOf("tinyint(1)") >= 0 Then
-                        If Request.Form(strField) = "on" Or Request.Form(strField) = "True" Or Request.Form(strField) = 1 Then
+                        If Request.Form(strField) = "on" Or Request.Form(strField) = "True" Or Request.Form(strField) = "1" Then
                             strFieldValue = "1"
                         Else
                             strFieldValue = "0"
