@@ -16,9 +16,9 @@ CREATE TABLE IF NOT EXISTS language (
 );
 CREATE TABLE IF NOT EXISTS Property (
   ID INT NOT NULL PRIMARY KEY,
-  CurrencySymbol VARCHAR(10) NULL,
-  CurrencyCode VARCHAR(10) NULL,
-  CurrencyName VARCHAR(20) NULL,
+  CurrencySymbol VARCHAR(50) NULL,
+  CurrencyCode VARCHAR(50) NULL,
+  CurrencyName VARCHAR(50) NULL,
   CurrencyFormat VARCHAR(50) NULL,
   DateFormat VARCHAR(50) NULL,
   TimeFormat VARCHAR(50) NULL,
