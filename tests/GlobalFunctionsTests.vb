@@ -17,36 +17,34 @@ Public Class MyDateTimeTests
         Assert.Equal("{ d '" & DateTime.Now.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture) & "' }", day)
     End Sub
 
-    <Fact>
-    Public Sub FormatDateTimeUsesTheCurrentCulture()
+    Private Shared Sub WithCulture(ByVal name As String, ByVal work As Action)
         Dim saved = Thread.CurrentThread.CurrentCulture
-        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        Thread.CurrentThread.CurrentCulture = New CultureInfo(name)
         Try
-            Dim dates As New MyDateTime
-            Assert.Equal({"5 March 2024", "5 March 2024 14:07:09", "March 2024", "14:07:09", ""},
-                         {dates.FormatDateTime(Sample, "DateOnly"), dates.FormatDateTime(Sample, "DateAndTime"), dates.FormatDateTime(Sample, "DayYear"), dates.FormatDateTime(Sample, "TimeOnly"), dates.FormatDateTime(Sample, "Other")})
+            work()
         Finally
             Thread.CurrentThread.CurrentCulture = saved
         End Try
     End Sub
 
     <Fact>
+    Public Sub FormatDateTimeUsesTheCurrentCulture()
+        Dim dates As New MyDateTime
+        WithCulture("en-US", Sub() Assert.Equal({"5 March 2024", "5 March 2024 14:07:09", "March 2024", "14:07:09", ""},
+            {dates.FormatDateTime(Sample, "DateOnly"), dates.FormatDateTime(Sample, "DateAndTime"), dates.FormatDateTime(Sample, "DayYear"), dates.FormatDateTime(Sample, "TimeOnly"), dates.FormatDateTime(Sample, "Other")}))
+    End Sub
+
+    <Fact>
     Public Sub FormatDateTimeUsesTheLanguagesCultureAndPropertyFormats()
-        Dim saved = Thread.CurrentThread.CurrentCulture
-        Thread.CurrentThread.CurrentCulture = New CultureInfo("fr-FR")
-        Try
-            Dim dates As New MyDateTime
-            Using cnn = Open()
-                Sql(cnn, "DELETE FROM language").ExecuteNonQuery()
-                Sql(cnn, "INSERT INTO language VALUES (2, 'en-GB')").ExecuteNonQuery()
-                Sql(cnn, "DELETE FROM Property").ExecuteNonQuery()
-                Sql(cnn, "INSERT INTO Property (ID, FullDateFormat) VALUES (1, 'dd/MM/yyyy')").ExecuteNonQuery()
-                Assert.Equal({"05/03/2024", "5 March 2024 14:07:09", "March 2024", "14:07:09", "5 Mar 24"},
-                             {dates.FormatDateTime(Sample, "DateOnly", 2, cnn), dates.FormatDateTime(Sample, "DateAndTime", 2, cnn), dates.FormatDateTime(Sample, "DayYear", 2, cnn), dates.FormatDateTime(Sample, "TimeOnly", 2, cnn), dates.FormatDateTime(Sample, "d MMM yy", 2, cnn)})
-            End Using
-        Finally
-            Thread.CurrentThread.CurrentCulture = saved
-        End Try
+        Dim dates As New MyDateTime
+        Using cnn = Open()
+            Sql(cnn, "DELETE FROM language").ExecuteNonQuery()
+            Sql(cnn, "INSERT INTO language VALUES (2, 'en-GB')").ExecuteNonQuery()
+            Sql(cnn, "DELETE FROM Property").ExecuteNonQuery()
+            Sql(cnn, "INSERT INTO Property (ID, FullDateFormat) VALUES (1, 'dd/MM/yyyy')").ExecuteNonQuery()
+            WithCulture("fr-FR", Sub() Assert.Equal({"05/03/2024", "5 March 2024 14:07:09", "March 2024", "14:07:09", "5 Mar 24"},
+                {dates.FormatDateTime(Sample, "DateOnly", 2, cnn), dates.FormatDateTime(Sample, "DateAndTime", 2, cnn), dates.FormatDateTime(Sample, "DayYear", 2, cnn), dates.FormatDateTime(Sample, "TimeOnly", 2, cnn), dates.FormatDateTime(Sample, "d MMM yy", 2, cnn)}))
+        End Using
     End Sub
 
     <Fact>
