@@ -99,19 +99,20 @@ Public Class UtilityFunctionTests
     Public Sub ExportDataSendsTheHtmlAsAnExcelAttachment()
         Dim css = IO.Path.GetTempFileName()
         IO.File.WriteAllText(css, "td { color: red; }")
-        Dim result = Export(css, "Thai", 874)
+        Dim result = Export(css, "windows-874", 874)
         IO.File.Delete(css)
         Assert.Equal({"application/vnd.ms-excel", "attachment; filename=""Sales 2024.xls""", "windows-874", "874"}, result.Take(4))
+        Assert.Contains("<meta http-equiv=""Content-Type"" content=""text/html; charset=windows-874"">", result(4))
         Assert.Contains("<style type=""text/css"">" & vbCrLf & "td { color: red; }" & vbCrLf & "</style>", result(4))
         Assert.Contains("<body style=""background-color:white"">" & vbCrLf & "<table><tr><td>Tea</td></tr></table>" & vbCrLf & "</body>", result(4))
     End Sub
 
     <Fact>
-    Public Sub ExportDataChoosesTheEncodingAndLeavesOutAMissingStyle()
-        For Each pair In {({1, 1200}), ({-1, 65001}), ({0, 28591})}
-            Dim result = Export("missing.css", "", pair(0))
-            Assert.Equal(pair(1).ToString(), result(3))
-            Assert.NotEqual("windows-874", result(2))
+    Public Sub ExportDataDeclaresTheCharsetAndEncodingItSends()
+        For Each choice In {({"", "1", "1200", "utf-16"}), ({"utf-8", "-1", "65001", "utf-8"}), ({"", "0", "28591", "iso-8859-1"})}
+            Dim result = Export("missing.css", choice(0), choice(1))
+            Assert.Equal({choice(3), choice(2)}, result.Skip(2).Take(2))
+            Assert.Contains("charset=" & choice(3) & """>", result(4))
             Assert.DoesNotContain("<style", result(4))
         Next
     End Sub

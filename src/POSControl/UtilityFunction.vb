@@ -297,7 +297,7 @@ Public Class UtilityFunction
 
         'ใส่ CodePage ที่แสดง : สำหรับภาษาไทยจะใช้ 874
         If CharSet <> "" Then
-            objResponse.Charset = "windows-874"
+            objResponse.Charset = CharSet
         End If
 
         ' Set ค่าเริ่มต้น
@@ -330,7 +330,7 @@ Public Class UtilityFunction
             objResponse.Write(OutStyle & vbCrLf)
             objResponse.Write("</style>" & vbCrLf)
         End If
-        objResponse.Write("<meta http-equiv=""Content-Type"" content=""text/html; charset=iso-8859-1"">" & vbCrLf)
+        objResponse.Write("<meta http-equiv=""Content-Type"" content=""text/html; charset=" & objResponse.ContentEncoding.WebName & """>" & vbCrLf)
         objResponse.Write("</head>" & vbCrLf)
         objResponse.Write("<body style=""background-color:white"">" & vbCrLf)
         objResponse.Write(HtmlText & vbCrLf)
