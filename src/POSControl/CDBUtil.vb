@@ -193,7 +193,7 @@ Public Class CDBUtil
             sqlExecute(Query, objCnn, _transaction)
             _transaction.Commit()
         Catch ex As Exception
-            _transaction.Rollback()
+            If Not _transaction Is Nothing Then _transaction.Rollback()
             Return Query
         End Try
         Return "Success"
@@ -218,7 +218,7 @@ Public Class CDBUtil
             sqlExecute(Query, objCnn, _transaction)
             _transaction.Commit()
         Catch ex As Exception
-            _transaction.Rollback()
+            If Not _transaction Is Nothing Then _transaction.Rollback()
             Return Query
         End Try
         Return "Success"
