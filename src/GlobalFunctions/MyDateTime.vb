@@ -15,16 +15,16 @@ Public Class MyDateTime
 
 
     Public Function CurrentDateTime() As String
-        Dim enUS As CultureInfo = CultureInfo.InvariantCulture
+        Dim Invariant As CultureInfo = CultureInfo.InvariantCulture
         ' ODBC timestamp escape; the invariant culture keeps the Gregorian calendar and ASCII
         ' digits whatever the thread culture is.
-        CurrentDateTime = "{ ts '" & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", enUS) & "' }"
+        CurrentDateTime = "{ ts '" & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", Invariant) & "' }"
         Return CurrentDateTime
     End Function
 
     Public Function CurrentDate() As String
-        Dim enUS As CultureInfo = CultureInfo.InvariantCulture
-        CurrentDate = "{ d '" & DateTime.Now.ToString("yyyy-MM-dd", enUS) & "' }"
+        Dim Invariant As CultureInfo = CultureInfo.InvariantCulture
+        CurrentDate = "{ d '" & DateTime.Now.ToString("yyyy-MM-dd", Invariant) & "' }"
         Return CurrentDate
     End Function
 
@@ -116,7 +116,7 @@ Public Class FormatText
     Public Function DocumentNumber(ByVal ShopID As Integer, ByVal DocumentTypeID As Integer, ByVal DocumentID As Integer, ByVal LangID As Integer, ByVal YearType As Integer, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As String
 
         Dim NumID As Integer = 1000001
-        Dim enUS As CultureInfo = CultureInfo.InvariantCulture
+        Dim Invariant As CultureInfo = CultureInfo.InvariantCulture
         Dim dtDocType As New DataTable
         Dim dt As New DataTable
         dtDocType = GetDocumentType(ShopID, DocumentTypeID, LangID, objCnn)
@@ -128,7 +128,7 @@ Public Class FormatText
         If DocumentID = 0 Then
             ' The maximum is taken per type, shop and current year and month, so numbering
             ' restarts at 000001 each month.
-            dt = objDB.List("SELECT MAX(DocumentNumber) AS MaxNumber FROM Document WHERE DocumentTypeID=" & DocumentTypeID.ToString & " AND ShopID=" & ShopID.ToString & " AND DocumentYear=" & DateTime.Now.ToString("yyyy", enUS) & " AND DocumentMonth=" & DateTime.Now.Month.ToString, objCnn)
+            dt = objDB.List("SELECT MAX(DocumentNumber) AS MaxNumber FROM Document WHERE DocumentTypeID=" & DocumentTypeID.ToString & " AND ShopID=" & ShopID.ToString & " AND DocumentYear=" & DateTime.Now.ToString("yyyy", Invariant) & " AND DocumentMonth=" & DateTime.Now.Month.ToString, objCnn)
             If IsNumeric(dt.Rows(0)("MaxNumber")) Then
                 ' Adding 1 gives the next number, and adding 1000000 lets Right(...,6) zero-pad
                 ' it, e.g. a maximum of 42 becomes 1000043 and prints as 000043; past 999999 only
@@ -136,7 +136,7 @@ Public Class FormatText
                 NumID = dt.Rows(0)("MaxNumber") + 1 + 1000000
             End If
 
-            YearTmp = DateTime.Now.ToString("yyyy", enUS)
+            YearTmp = DateTime.Now.ToString("yyyy", Invariant)
             ' YearType 1 shows the year in the Buddhist era by adding 543; the query above still
             ' filters on the stored Gregorian year.
             If YearType = 1 Then YearTmp = YearTmp + 543
@@ -182,7 +182,7 @@ Public Class FormatText
     Public Function DocumentNumber(ByVal DocumentTypeID As Integer, ByVal DocumentID As Integer, ByVal LangID As Integer, ByVal YearType As Integer, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As String
 
         Dim NumID As Integer = 1000001
-        Dim enUS As CultureInfo = CultureInfo.InvariantCulture
+        Dim Invariant As CultureInfo = CultureInfo.InvariantCulture
         Dim dtDocType As New DataTable
         Dim dt As New DataTable
         dtDocType = GetDocumentType(DocumentTypeID, LangID, objCnn)
@@ -194,12 +194,12 @@ Public Class FormatText
         If DocumentID = 0 Then
             ' Unlike the shop overload, this maximum spans all shops, so shops share one sequence
             ' per type and month.
-            dt = objDB.List("SELECT MAX(DocumentNumber) AS MaxNumber FROM Document WHERE DocumentTypeID=" & DocumentTypeID.ToString & " AND DocumentYear=" & DateTime.Now.ToString("yyyy", enUS) & " AND DocumentMonth=" & DateTime.Now.Month.ToString, objCnn)
+            dt = objDB.List("SELECT MAX(DocumentNumber) AS MaxNumber FROM Document WHERE DocumentTypeID=" & DocumentTypeID.ToString & " AND DocumentYear=" & DateTime.Now.ToString("yyyy", Invariant) & " AND DocumentMonth=" & DateTime.Now.Month.ToString, objCnn)
             If IsNumeric(dt.Rows(0)("MaxNumber")) Then
                 NumID = dt.Rows(0)("MaxNumber") + 1 + 1000000
             End If
 
-            YearTmp = DateTime.Now.ToString("yyyy", enUS)
+            YearTmp = DateTime.Now.ToString("yyyy", Invariant)
             If YearType = 1 Then YearTmp = YearTmp + 543
 
             If dt.Rows.Count > 0 Then
