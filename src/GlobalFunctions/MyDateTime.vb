@@ -75,8 +75,7 @@ Public Class MyDateTime
     ''' </summary>
     Public Function FormatDate(ByVal DateValue As String, ByVal MonthValue As String, ByVal YearValue As String) As String
 
-        Dim FormatDate1 As String
-        Dim DateTmp As String = DateValue & "/" & MonthValue & "/" & YearValue
+        Dim RetVal As String
 
         If IsNumeric(DateValue) And IsNumeric(MonthValue) And IsNumeric(YearValue) Then
 
@@ -87,23 +86,21 @@ Public Class MyDateTime
                 ' throws and the catch reports InvalidDate.
                 Dim dtMyDate As New Date(CInt(YearValue), CInt(MonthValue), CInt(DateValue), 0, 0, 0)
 
-                FormatDate = "{ d '" & YearValue & "-" & MonthValue & "-" & DateValue & "' }"
-
-                FormatDate1 = FormatDate
+                RetVal = "{ d '" & YearValue & "-" & MonthValue & "-" & DateValue & "' }"
 
             Catch ex As Exception
-                FormatDate1 = "InvalidDate"
+                RetVal = "InvalidDate"
             End Try
 
         Else
             If Trim(DateValue) = "" And Trim(MonthValue) = "" And Trim(YearValue) = "" Then
-                FormatDate1 = ""
+                RetVal = ""
             Else
-                FormatDate1 = "InvalidDate"
+                RetVal = "InvalidDate"
             End If
         End If
 
-        Return FormatDate1
+        Return RetVal
 
     End Function
 

@@ -95,7 +95,6 @@ Namespace POSControl
         Public Function AddUpdateQuery(ByVal TableName As String, ByVal TableKey As String, ByVal Request As Object, ByVal ExtraSQL() As String, ByVal Action As String, ByVal objCnn As MySqlConnection) As String
             Dim rtnSQL As String
             Dim UpdateSQL As String()
-            ReDim UpdateSQL(0 To 1)
             UpdateSQL = GenerateSQL(Request, TableKey, TableName, Action, objCnn)
 
             Try
@@ -205,9 +204,7 @@ Namespace POSControl
 
         Public Function AddUpdateDB(ByVal Request As Object, ByVal ExtraSQL() As String, ByVal TableName As String, ByVal TableKey As String, ByVal objCnn As MySqlConnection) As String
             Dim Action As String
-            Dim UpdateSQL As String()
             Dim Query As String
-            ReDim UpdateSQL(0 To 1)
 
             Action = "Update"
 

@@ -12,7 +12,6 @@ Public Class UtilityFunction
     Public Function FindControlRecursive(ByVal Root As Control, ByVal Id As String) As Control
         Dim Ctrl As Control
         Dim newCtrl As Control
-        Dim retCtrl As Control
 
         If Root.ID = Id Then
             Return (Root)
@@ -20,8 +19,7 @@ Public Class UtilityFunction
         For Each Ctrl In Root.Controls
             newCtrl = FindControlRecursive(Ctrl, Id)
             If newCtrl IsNot Nothing Then
-                retCtrl = newCtrl
-                Return (retCtrl)
+                Return (newCtrl)
             End If
         Next
         Return (Nothing)
