@@ -262,7 +262,7 @@ Public Class FormatText
             ' given.
             GetReceiptHeader = strHeaderType & strMonth & intYear & "/" & GetReceiptHeader
         Else
-            Dim intStrlen As String = Len(strNumber)
+            Dim intStrlen As Integer = Len(strNumber)
             GetReceiptHeader = ""
             For i As Integer = 1 To intCharNumber - intStrlen
                 GetReceiptHeader = GetReceiptHeader & "0"
