@@ -13,6 +13,6 @@ done
 sleep 1
 setsid fastcgi-mono-server4 /applications=/:"$here" /socket=tcp:127.0.0.1:9000 </dev/null >"$run/fastcgi.log" 2>&1 &
 echo $! >"$run/fastcgi.pid"
-for try in $(seq 30); do (exec 3<>/dev/tcp/127.0.0.1/9000) 2>/dev/null && break; sleep 1; done
+for _ in $(seq 30); do (exec 3<>/dev/tcp/127.0.0.1/9000) 2>/dev/null && break; sleep 1; done
 nginx -c "$here/nginx.conf" -g "pid $run/nginx.pid; error_log $run/nginx.log;"
 echo "Example on http://127.0.0.1:8080/products"
